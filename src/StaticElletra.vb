@@ -72,7 +72,7 @@ Public Class StaticElletra
 
         iLen = Len(newStr)
         i = 1
-        Do While i < iLen
+        Do While i <= iLen
             iAsc = Asc(Mid(newStr, i, 1))
             If iAsc > 126 Then
                 newStr = Left(newStr, i - 1) & "&#" & Format(iAsc, "0000") & ";" & Mid(newStr, i + 1)
@@ -337,7 +337,7 @@ Public Class StaticElletra
     Public Shared Sub PutFileString(ByVal sFile As String, ByVal Contents As String)
         Dim sw As StreamWriter
         Try
-            sw = New StreamWriter(sFile)
+            sw = New StreamWriter(sFile) With {.NewLine = vbCrLf}
             sw.WriteLine(Contents)
             sw.Close()
         Catch ex As Exception
@@ -537,7 +537,7 @@ Public Class StaticElletra
 
         ' this call returns the network path name
         Dim p As System.Int32 = WNetGetConnection(strDrvLetter, strBuf, lnBufferSize)
-        Return RTrim(strBuf)
+        Return RTrim(Split(strBuf, Chr(0))(0))
     End Function
     Public Shared Function GetUNCName(ByVal sFileName As String) As String
         Dim i As Integer
