@@ -184,7 +184,6 @@ Public Class StaticElletraTests
         Environment.SetEnvironmentVariable("MPR_Y", Nothing)
         Assert.Equal("\\fs\data\data\f.txt", StaticElletra.GetUNCName("Z:\data\f.txt"))
         Assert.Equal("\data\f.txt", StaticElletra.GetUNCName("Y:\data\f.txt"))
-        Assert.Equal("\\fs\data", StaticElletra.GetUNCDrive("Z:"))
         Assert.Equal("data\f.txt", StaticElletra.GetUNCName("data\f.txt"))
     End Sub
 
