@@ -53,7 +53,8 @@ Namespace System.ServiceProcess
         End Sub
 
         Private Sub ChangeStatus(ByVal fromStatus As ServiceControllerStatus, ByVal toStatus As ServiceControllerStatus, ByVal sVerb As String)
-            If Status <> fromStatus Then Throw New InvalidOperationException("Cannot " & sVerb & " service " & ServiceName & ": it is " & Status.ToString & ".")
+            Dim current As ServiceControllerStatus = Status
+            If current <> fromStatus Then Throw New InvalidOperationException("Cannot " & sVerb & " service " & ServiceName & ": it is " & current.ToString & ".")
             IO.File.WriteAllText(sFile, toStatus.ToString)
         End Sub
     End Class

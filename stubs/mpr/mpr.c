@@ -12,10 +12,12 @@ int WNetGetConnectionA(const char *local, char *remote, int *length)
     const char *value;
     int need;
 
+    if (local[0] == '\0')
+        return 2250; /* ERROR_NOT_CONNECTED */
     snprintf(name, sizeof name, "MPR_%c", toupper((unsigned char)local[0]));
     value = getenv(name);
-    if (value == NULL || local[0] == '\0')
-        return 2250; /* ERROR_NOT_CONNECTED */
+    if (value == NULL)
+        return 2250;
     need = (int)strlen(value) + 1;
     if (*length < need) {
         *length = need;
