@@ -135,6 +135,8 @@ Public Class StaticElletra
             i = sNewStr.IndexOf(";", iPoint)
             If i > 0 Then
                 sNewStr = sNewStr.Substring(0, iPoint) & Chr(CInt(sNewStr.Substring(iPoint + 2, i - iPoint - 2))) & sNewStr.Substring(i + 1)
+            Else
+                Exit Do
             End If
             iPoint = sNewStr.IndexOf("&#")
         Loop
@@ -161,7 +163,7 @@ Public Class StaticElletra
             cDIR = Directory.GetDirectories(sPath)
             If Not cDIR Is Nothing Then
                 For Each sVal As String In cDIR
-                    CreateEmptyFolder = CreateEmptyFolder + CreateEmptyFolder(sVal & "\a.txt", sPattern) ' does delete of all files in subfolder
+                    CreateEmptyFolder = CreateEmptyFolder + CreateEmptyFolder(sVal & "\a.txt", "*.*") ' does delete of all files in subfolder
                     Directory.Delete(sVal)
                 Next sVal
             End If
@@ -255,6 +257,7 @@ Public Class StaticElletra
         Catch ex As Exception
             sVal = ""
         End Try
+        If Not appkey Is Nothing Then appkey.Close()
 
         Return sVal
     End Function
@@ -267,6 +270,7 @@ Public Class StaticElletra
         End If
 
         appkey.SetValue(sName, sVal)
+        appkey.Close()
 
     End Sub
 
@@ -341,7 +345,7 @@ Public Class StaticElletra
             sw.WriteLine(Contents)
             sw.Close()
         Catch ex As Exception
-            WriteEventError("cViewSERVER", "Error writing file=" & sFile & " Error=" & ex.Message)
+            If sFile <> "EventError.log" Then WriteEventError("cViewSERVER", "Error writing file=" & sFile & " Error=" & ex.Message)
         End Try
 
     End Sub
@@ -409,7 +413,7 @@ Public Class StaticElletra
 
         Try
             sChar1 = Chr(vInt Mod 256)
-            sChar2 = Chr(CInt(vInt / 256))
+            sChar2 = Chr(vInt \ 256)
             Return " ('" & sChar2 & sChar1 & "') "
         Catch ex As Exception
             Return " ('??') "
@@ -544,7 +548,9 @@ Public Class StaticElletra
 
         i = sFileName.IndexOf(":")
         If i >= 0 Then
-            Return GetUNCDrive(sFileName.Substring(0, i + 1)) & sFileName.Substring(i + 1)
+            Dim sUNC As String = GetUNCDrive(sFileName.Substring(0, i + 1))
+            If sUNC = "" Then Return sFileName ' not a mapped drive
+            Return sUNC & sFileName.Substring(i + 1)
         Else
             Return sFileName
         End If
@@ -773,6 +779,7 @@ Public Class StaticElletra
         End If
 
         sRow = GetFileArray(FileName)
+        If sRow(UBound(sRow)) = "" Then ReDim Preserve sRow(UBound(sRow) - 1) ' the line break that ends the file
         For i = 0 To UBound(sRow)
             sTag = GetConfigTag(sRow(i))
             If sTag = FileTag Then
@@ -821,21 +828,27 @@ Public Class StaticElletra
             Return ""
         Catch ex As Exception
             Return "Error during SendWebFile: " & ex.Message & vbCrLf & ex.StackTrace
+        Finally
+            If Not FS Is Nothing Then FS.Close()
+            If Not Response Is Nothing Then Response.Close()
         End Try
 
     End Function
     Public Shared Function GetWebFile(ByVal URL As String, ByVal FileName As String) As String
         Dim FS As FileStream
+        Dim Response As System.Net.WebResponse
         Try
             Dim Request As System.Net.WebRequest = System.Net.WebRequest.Create(URL)
             Request.Method = "GET"
-            Dim Response As System.Net.WebResponse = Request.GetResponse()
+            Response = Request.GetResponse()
             FS = New FileStream(FileName, FileMode.Create)
             CopyData(Response.GetResponseStream(), FS)
             If Not Response Is Nothing Then Response.GetResponseStream.Close()
             If Not FS Is Nothing Then FS.Close()
             Return ""
         Catch ex As Exception
+            If Not Response Is Nothing Then Response.Close()
+            If Not FS Is Nothing Then FS.Close()
             Return "Error during GetWebFile: " & ex.Message & vbCrLf & ex.StackTrace
         End Try
     End Function

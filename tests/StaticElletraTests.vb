@@ -20,6 +20,9 @@ Public Class StaticElletraTests
         Assert.Equal("a&lt;b&gt; &amp; &apos;c&apos; &quot;&#0013;&#0010;&#0233;x&#0233;", sXml)
         Assert.Equal(sRaw, StaticElletra.ConvertXMLValue(sXml))
         Assert.Equal("<Name>" & sXml & "</Name>" & vbCrLf, StaticElletra.DoNodeVal("Name", sXml))
+        Dim converting As Threading.Tasks.Task(Of String) = Threading.Tasks.Task.Run(Function() StaticElletra.ConvertXMLValue("a&#b"))
+        Assert.True(converting.Wait(5000))
+        Assert.Equal("a&#b", converting.Result)
     End Sub
 
     <Fact>
@@ -50,10 +53,10 @@ Public Class StaticElletraTests
     Public Sub CreateEmptyFolderDeletesPatternAndSubfolders()
         Dim sRoot As String = NewFolder()
         IO.Directory.CreateDirectory(sRoot & "/sub")
-        For Each sName As String In {"/a.txt", "/b.txt", "/keep.dat", "/sub/c.txt"}
+        For Each sName As String In {"/a.txt", "/b.txt", "/keep.dat", "/sub/c.txt", "/sub/d.dat"}
             IO.File.WriteAllText(sRoot & sName, "x")
         Next
-        Assert.Equal(3, StaticElletra.CreateEmptyFolder(sRoot & "\report.htm", "*.txt"))
+        Assert.Equal(4, StaticElletra.CreateEmptyFolder(sRoot & "\report.htm", "*.txt"))
         Assert.False(IO.Directory.Exists(sRoot & "/sub"))
         Assert.Equal({sRoot & "/keep.dat"}, IO.Directory.GetFiles(sRoot))
         Assert.Equal(0, StaticElletra.CreateEmptyFolder(sRoot & "/missing/x.htm", ""))
@@ -133,6 +136,19 @@ Public Class StaticElletraTests
         StaticElletra.PutFileString(sFile, "x")
         Assert.StartsWith("Error writing file=" & sFile, LastEvent().Message)
         Assert.Equal("cViewSERVER", LastEvent().Source)
+        ' the event log refuses as well, and EventError.log cannot be written: the call still returns
+        Dim sLogType As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")
+        Dim sBlocked As String = NewFolder() & "/file"
+        IO.File.WriteAllText(sBlocked, "")
+        IO.File.Delete("EventError.log")
+        IO.Directory.CreateDirectory("EventError.log")
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & sBlocked & "/log")
+        Try
+            StaticElletra.PutFileString(sFile, "x")
+        Finally
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", sLogType)
+            IO.Directory.Delete("EventError.log")
+        End Try
     End Sub
 
     <Fact>
@@ -183,7 +199,7 @@ Public Class StaticElletraTests
         Environment.SetEnvironmentVariable("MPR_Z", "\\fs\data")
         Environment.SetEnvironmentVariable("MPR_Y", Nothing)
         Assert.Equal("\\fs\data\data\f.txt", StaticElletra.GetUNCName("Z:\data\f.txt"))
-        Assert.Equal("\data\f.txt", StaticElletra.GetUNCName("Y:\data\f.txt"))
+        Assert.Equal("Y:\data\f.txt", StaticElletra.GetUNCName("Y:\data\f.txt"))
         Assert.Equal("data\f.txt", StaticElletra.GetUNCName("data\f.txt"))
     End Sub
 
@@ -308,6 +324,7 @@ Public Class StaticElletraTests
             IO.File.WriteAllText(sFile, "upload")
             Assert.Equal("", StaticElletra.SendWebFile(sUrl & "in", sFile))
             Assert.True(serving.Wait(10000))
+            IO.File.WriteAllText(sFile, "closed")
             Assert.Equal("upload", sPosted)
             Assert.StartsWith("Error during SendWebFile: ", StaticElletra.SendWebFile(sUrl & "in", sFile & ".no"))
         Finally
