@@ -20,7 +20,7 @@ Public Class StaticElletra
 
     Public Shared Function Encrypt(ByVal sKey As String, ByVal EncryptionMethod As String) As String
         Dim i As Integer
-        Dim pValue, sCheckAscii As Integer
+        Dim pValue As Integer
         Dim sNewKey As String = ""
 
         Randomize()
@@ -121,7 +121,7 @@ Public Class StaticElletra
     Public Shared Function ConvertXMLValue(ByVal sSource As String) As String
         ' this will convert back to original value
         ' will be needed once data is read...
-        Dim iAsc, i, iPoint As Integer
+        Dim i, iPoint As Integer
         Dim sNewStr As String = sSource
 
         If sNewStr.IndexOf("[[--CRLF--]]") >= 0 Then _
@@ -293,8 +293,6 @@ Public Class StaticElletra
         Else
             GetFileName = Mid(sF, iPos + 1)
         End If
-
-        GetFileName = Mid(sF, iPos + 1)
 
     End Function
 
@@ -540,7 +538,7 @@ Public Class StaticElletra
         lnBufferSize = 260
 
         ' this call returns the network path name
-        Dim p As System.Int32 = WNetGetConnection(strDrvLetter, strBuf, lnBufferSize)
+        WNetGetConnection(strDrvLetter, strBuf, lnBufferSize)
         Return RTrim(Split(strBuf, Chr(0))(0))
     End Function
     Public Shared Function GetUNCName(ByVal sFileName As String) As String
@@ -587,7 +585,7 @@ Public Class StaticElletra
     End Function
 
     Public Shared Function DisplayTimeInterval(ByVal iSec As Long) As String
-        Dim iHour, iMin, iHourRunning, iMinRunning, iSecRunning As Long
+        Dim iHourRunning, iMinRunning, iSecRunning As Long
 
         If iSec = 0 Then Return "00:00:00"
         If iSec < 60 Then Return "00:00:" & iSec.ToString("00") ' less than a minute
@@ -619,25 +617,24 @@ Public Class StaticElletra
         Return 0
     End Function
     Public Shared Function CalcCheckDigits(ByVal s As String, ByVal iGnore As Integer) As Integer
-        Dim icd, iChar, iTotal, iWeight As Integer
+        Dim icd, iChar, iWeight As Integer
         Dim sChar As String
-        Dim iTotal1 As Long
+        Dim iTotal As Long
 
-        iTotal1 = 0
+        iTotal = 0
         iWeight = 1
         For iChar = 0 To s.Length - 1
             sChar = s.Substring(iChar, 1).ToUpper
             If IsNumeric(sChar) Then icd = CInt(sChar) Else If sChar >= "A" And sChar <= "Z" Then icd = Asc(sChar) Else icd = 0
             If iChar + 1 = iGnore Then
-                iTotal1 = iTotal1 + icd
+                iTotal = iTotal + icd
             Else
-                iTotal1 = iTotal1 + iWeight * icd
+                iTotal = iTotal + iWeight * icd
             End If
             iWeight = GetWeight(iWeight)
         Next iChar
 
-        iTotal = CInt(iTotal1 Mod 11)
-        Return iTotal
+        Return CInt(iTotal Mod 11)
     End Function
     Private Shared Function GetWeight(ByVal iCurrent As Integer) As Integer
         Select Case iCurrent
