@@ -94,8 +94,7 @@ Public Class StaticElletra
         If sName.Substring(0, 2) = "\\" Then
             ' deal with UNC...
             iPos = sName.IndexOf("\", 3)
-            iPos1 = sName.IndexOf("\", _
-                          iPos + 1)
+            iPos1 = sName.IndexOf("\", iPos + 1)
             sPARTS = Split(sName.Substring(iPos1 - 1), "\")
             sCURRENT = sName.Substring(0, iPos1 - 1) & sPARTS(0)
         Else
@@ -533,9 +532,8 @@ Public Class StaticElletra
         'Inputs:  char drive
         'Outputs: UNC name of drive
         '         or empty string
-        Dim lnBufferSize As Integer
-        Dim strBuf As String = New String(" "c, 260)
-        lnBufferSize = 260
+        Dim lnBufferSize As Integer = 260
+        Dim strBuf As String = New String(" "c, lnBufferSize)
 
         ' this call returns the network path name
         WNetGetConnection(strDrvLetter, strBuf, lnBufferSize)
