@@ -184,7 +184,7 @@ Public Class StaticElletra
         Dim sFILES() As String
 
         Dim sPICFILES() As String
-        Dim sVal, sVal1, sContents, sSRC, sDEST, sOldPic, sNewPic As String
+        Dim sPicFile, sHTMLFile, sContents, sSRC, sDEST, sOldPic, sNewPic As String
         Dim i As Integer
 
 
@@ -192,26 +192,26 @@ Public Class StaticElletra
         sFILES = Directory.GetFiles(sHTMLPath, "*.htm")
         sPICFILES = Directory.GetFiles(sHTMLPath & "\images", "*.png")
 
-        For Each sVal1 In sFILES
-            sContents = GetFileString(sVal1)
+        For Each sHTMLFile In sFILES
+            sContents = GetFileString(sHTMLFile)
             i = 0
-            For Each sVal In sPICFILES
-                sOldPic = "images/" & Path.GetFileName(sVal)
+            For Each sPicFile In sPICFILES
+                sOldPic = "images/" & Path.GetFileName(sPicFile)
                 sNewPic = "CVS" & i.ToString("000000") & ".png"
                 sContents = sContents.Replace(sOldPic, sNewPic)
                 i = i + 1
-            Next sVal
+            Next sPicFile
 
-            PutFileString(sPath & "\" & Path.GetFileName(sVal1), sContents)
-        Next sVal1
+            PutFileString(sPath & "\" & Path.GetFileName(sHTMLFile), sContents)
+        Next sHTMLFile
 
         i = 0
-        For Each sVal In sPICFILES
-            sSRC = sHTMLPath & "\images\" & Path.GetFileName(sVal)
+        For Each sPicFile In sPICFILES
+            sSRC = sHTMLPath & "\images\" & Path.GetFileName(sPicFile)
             sDEST = sPath & "\CVS" & i.ToString("000000") & ".png"
             File.Copy(sSRC, sDEST)
             i = i + 1
-        Next sVal
+        Next sPicFile
 
 
     End Sub
@@ -370,9 +370,9 @@ Public Class StaticElletra
 
         If sVal.StartsWith("{") = False Then
             ' but remove any double quotes...
-            Dim g As String = StripQuotes(sVal)
-            If g = "" Then g = "?"
-            Return g
+            Dim sName As String = StripQuotes(sVal)
+            If sName = "" Then sName = "?"
+            Return sName
         End If
         ' we have the parse the multi-run set
         ' use the elletra standard that we only look for the end of the entry (ie, beyond the want parameters)
@@ -406,12 +406,12 @@ Public Class StaticElletra
         Return sNewStr
     End Function
     Public Shared Function Int16ToString(ByVal vInt As Int16) As String
-        Dim sChar1, sChar2 As String
+        Dim sLowChar, sHighChar As String
 
         Try
-            sChar1 = Chr(vInt Mod 256)
-            sChar2 = Chr(vInt \ 256)
-            Return " ('" & sChar2 & sChar1 & "') "
+            sLowChar = Chr(vInt Mod 256)
+            sHighChar = Chr(vInt \ 256)
+            Return " ('" & sHighChar & sLowChar & "') "
         Catch ex As Exception
             Return " ('??') "
         End Try
@@ -648,16 +648,16 @@ Public Class StaticElletra
     End Function
 
     Public Shared Function DateFormat(ByVal dtVal As DateTime) As String
-        Dim i, iMonth, iDay As Integer
+        Dim iYear, iMonth, iDay As Integer
 
-        i = dtVal.Year : iMonth = dtVal.Month - 1 : iDay = dtVal.Day    ' converts january to "0"
-        Return iDay.ToString("00") & "-" & "JanFebMarAprMayJunJulAugSepOctNovDec".Substring(iMonth * 3, 3) & "-" & i.ToString("0000")
+        iYear = dtVal.Year : iMonth = dtVal.Month - 1 : iDay = dtVal.Day    ' converts january to "0"
+        Return iDay.ToString("00") & "-" & "JanFebMarAprMayJunJulAugSepOctNovDec".Substring(iMonth * 3, 3) & "-" & iYear.ToString("0000")
     End Function
     Public Shared Function DateTimeFormat(ByVal dtVal As DateTime) As String
-        Dim i, iMonth, iDay, iHour, iMin As Integer
+        Dim iYear, iMonth, iDay, iHour, iMin As Integer
 
-        i = dtVal.Year : iMonth = dtVal.Month - 1 : iDay = dtVal.Day : iHour = dtVal.Hour : iMin = dtVal.Minute   ' converts january to "0"
-        Return iDay.ToString("00") & "-" & "JanFebMarAprMayJunJulAugSepOctNovDec".Substring(iMonth * 3, 3) & "-" & i.ToString("0000") & _
+        iYear = dtVal.Year : iMonth = dtVal.Month - 1 : iDay = dtVal.Day : iHour = dtVal.Hour : iMin = dtVal.Minute   ' converts january to "0"
+        Return iDay.ToString("00") & "-" & "JanFebMarAprMayJunJulAugSepOctNovDec".Substring(iMonth * 3, 3) & "-" & iYear.ToString("0000") & _
                 " " & iHour.ToString("00") & ":" & iMin.ToString("00")
     End Function
 
